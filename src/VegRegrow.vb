@@ -1,0 +1,40 @@
+Option Strict Off
+Option Explicit On
+
+Imports System.Math
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.ArcMapUI
+Imports ESRI.ArcGIS.Catalog
+Imports ESRI.ArcGIS.CatalogUI
+Imports ESRI.ArcGIS.esriSystem
+Imports ESRI.ArcGIS.Geodatabase
+Imports ESRI.ArcGIS.Geometry
+Imports ESRI.ArcGIS.DataSourcesFile
+Imports ESRI.ArcGIS.DataSourcesGDB
+Imports ESRI.ArcGIS.geoprocessor
+Imports ESRI.ArcGIS.DataManagementTools
+Imports System.Runtime.InteropServices.Marshal
+
+Module VegRegrow
+
+    Public Sub CreaSHPvegetationRegrowing()
+        Dim i As Byte
+        Dim VegRegroW As New FrmVegReg
+        ' ShowDialog blocks, so the cleanup below runs only after the window closes.
+        VegRegroW.ShowDialog()
+        i = 0
+        Dim myProc() As System.Diagnostics.Process
+        Do
+            myProc = System.Diagnostics.Process.GetProcessesByName("ExpShapeFileVegRegr")
+            If (Not myProc.Length = 0) Then
+                myProc(0).Kill()
+            End If
+            ' Looping continues only while the pass count is below the number of processes found
+            ' in the latest lookup; if none remain, it stops after this pass.
+            i += 1
+            System.Threading.Thread.Sleep(300) 'Wait for process to stop
+
+        Loop While i < myProc.Length
+
+    End Sub
+End Module
