@@ -1,3 +1,4 @@
+Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 ' Stand-in for ADODB (a COM library, not to be had here) over SQLite: "Data source = X.mdb" is the
@@ -95,7 +96,7 @@ Namespace ADODB
         End Property
 
         Public Sub Update()
-            Dim Table As String = Text.RegularExpressions.Regex.Match(Source, "\bFROM\s+\[?(\w+)", Text.RegularExpressions.RegexOptions.IgnoreCase).Groups(1).Value
+            Dim Table As String = Regex.Match(Source, "\bFROM\s+\[?(\w+)", RegexOptions.IgnoreCase).Groups(1).Value
             Dim Values As New List(Of Object)(Rows(Position))
             Values.AddRange(Read(Position))
             Dim Columns As New List(Of String), Matches As New List(Of String)

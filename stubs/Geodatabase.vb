@@ -208,7 +208,7 @@ Namespace ESRI.ArcGIS.Geodatabase
                         Case esriFieldType.esriFieldTypeSmallInteger, esriFieldType.esriFieldTypeInteger : DbfFields.Add(New DbfNumericInt32Field(Column.Name))
                         Case esriFieldType.esriFieldTypeSingle, esriFieldType.esriFieldTypeDouble : DbfFields.Add(New DbfNumericDoubleField(Column.Name))
                         Case esriFieldType.esriFieldTypeDate : DbfFields.Add(New DbfDateField(Column.Name))
-                        Case Else : DbfFields.Add(New DbfCharacterField(Column.Name, Math.Min(254, Math.Max(1, Column.Length))))
+                        Case Else : DbfFields.Add(New DbfCharacterField(Column.Name, If(Column.Length > 0 And Column.Length < 254, Column.Length, 254)))
                     End Select
                 Next
                 Dim Shape As Integer = Columns.FindIndex(Function(Column) Column.Type = esriFieldType.esriFieldTypeGeometry)

@@ -15,7 +15,7 @@ Friend Module SqliteFiles
     ' Access SQL as SQLite reads it: a reserved word after a table name, as in
     ' Export_Field_Mapping.Order, is quoted.
     Function AccessSql(ByVal Sql As String) As String
-        Return Regex.Replace(Sql, "(?<=\w)\.(Order|Group|Key|Index|Table|Values)\b", ".[$1]", RegexOptions.IgnoreCase)
+        Return Regex.Replace(Sql, "(?<=\w)\.(Order)\b", ".[$1]", RegexOptions.IgnoreCase)
     End Function
 
     Function Command(ByVal Db As SqliteConnection, ByVal Sql As String, ByVal ParamArray Values() As Object) As SqliteCommand
