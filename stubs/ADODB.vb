@@ -55,7 +55,7 @@ Namespace ADODB
         Public Property ActiveConnection As Connection
         Public Property LockType As LockTypeEnum
         Private Source As String
-        Friend ReadOnly Names As New List(Of String)
+        Private ReadOnly Names As New List(Of String)
         Friend Rows As New List(Of Object())
         Private Read As New List(Of Object())
         Friend Position As Integer

@@ -3,9 +3,7 @@
 Namespace ESRI.ArcGIS.esriSystem
 
     Public Enum esriLicenseProductCode
-        esriLicenseProductCodeBasic = 1
-        esriLicenseProductCodeStandard
-        esriLicenseProductCodeAdvanced
+        esriLicenseProductCodeAdvanced = 1
     End Enum
 
     Public Enum esriLicenseExtensionCode
@@ -16,7 +14,6 @@ Namespace ESRI.ArcGIS.esriSystem
         esriLicenseAvailable = 1
         esriLicenseCheckedOut
         esriLicenseNotLicensed
-        esriLicenseUnavailable
     End Enum
 
     Public Enum esriProductCode
@@ -62,11 +59,9 @@ Namespace ESRI.ArcGIS.esriSystem
         End Function
     End Class
 
+    ' The stand-in opens no workspace from connection properties, so none are kept.
     Public Class PropertySet
-        Friend ReadOnly Properties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-
         Public Sub SetProperty(ByVal Name As String, ByVal Value As Object)
-            Properties(Name) = Value
         End Sub
     End Class
 End Namespace
