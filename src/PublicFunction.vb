@@ -197,6 +197,7 @@ Module PublicFunction
                 If rs.Fields("TABLE_NAME").Value = NomeTable Then VerificaEsistenzaDbTable = True : Exit Do
                 rs.MoveNext()
             Loop
+            rs.Close()
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "EFFIS")
         End Try
@@ -282,7 +283,7 @@ Module PublicFunction
                 ' gives 25. The output columns are always ID, ClasseAggrCorine and Perc, whatever
                 ' field names were passed in.
                 SQLString = "INSERT INTO " & TabPercOut & " (ID, ClasseAggrCorine, Perc) VALUES ("
-                SQLString = SQLString & rs1(IdField).Value & "," & "'" & rs1(ReferenceFieldPerc).Value & "'," & Perc
+                SQLString = SQLString & rs1(IdField).Value & "," & "'" & rs1(ReferenceFieldPerc).Value & "'," & Perc.ToString(CultureInfo.InvariantCulture)
                 SQLString = SQLString & ");"
                 Conn.Execute(SQLString)
 
@@ -403,7 +404,7 @@ Module PublicFunction
             If NomeFileSineExt = "*" Then
                 dicfile.CopyTo(NomeFolderOUT & "\" & dicfile.Name, True)
             Else
-                If dicfile.Name.Substring(0, dicfile.Name.LastIndexOf(".")) = NomeFileSineExt Then
+                If Path.GetFileNameWithoutExtension(dicfile.Name) = NomeFileSineExt Then
                     dicfile.CopyTo(NomeFolderOUT & "\" & dicfile.Name, True)
                 End If
             End If
@@ -421,9 +422,9 @@ Module PublicFunction
 
         For Each File In Dir.GetFiles
             If SeShapeOrTIF = False Then
-                If File.Name.Substring(0, File.Name.LastIndexOf(".")) = FileNameSineExt Then File.Delete()
+                If Path.GetFileNameWithoutExtension(File.Name) = FileNameSineExt Then File.Delete()
             Else
-                If File.Name.Substring(0, File.Name.LastIndexOf(".")) = FileNameSineExt _
+                If Path.GetFileNameWithoutExtension(File.Name) = FileNameSineExt _
                 Or UCase(File.Name) = UCase(FileNameSineExt) & ".SHP.XML" _
                     Or UCase(File.Name) = UCase(FileNameSineExt) & ".TIF.XML" _
                     Or UCase(File.Name) = UCase(FileNameSineExt) & ".AUX.XML" Then File.Delete()
@@ -636,9 +637,11 @@ Module PublicFunction
                 LastFSyear = SingleRecordset("Anno")
                 ' The season is only shown for confirmation; the exports below take no filter on
                 ' it. Answering No ends here with the result still True.
-                If MsgBox("Last Fire Season found: " & LastFSyear & " - Continue?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "EFFIS") = MsgBoxResult.No Then MsgBox("Process cancelled", MsgBoxStyle.Critical, "EFFIS") : Exit Function
+                If MsgBox("Last Fire Season found: " & LastFSyear & " - Continue?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2, "EFFIS") = MsgBoxResult.No Then MsgBox("Process cancelled", MsgBoxStyle.Critical, "EFFIS") : SingleRecordset.Close() : cn.Close() : Exit Function
             Else
                 MsgBox("No records found in table RDAPRD.rob_BurntAreas_History", MsgBoxStyle.Critical, "EFFIS")
+                SingleRecordset.Close()
+                cn.Close()
                 CreaShpVegRegrow = False
                 Exit Function
             End If
@@ -967,7 +970,7 @@ Module PublicFunction
                     PropSet.SetProperty("USER", Username)
                     PropSet.SetProperty("PASSWORD", Password)
                     PropSet.SetProperty("VERSION", Version)
-                    WorkspaceFactory = New FileGDBWorkspaceFactory
+                    WorkspaceFactory = New SdeWorkspaceFactory
                     Workspace = WorkspaceFactory.Open(PropSet, 0)
                     If Workspace.NameExists(ESRI.ArcGIS.Geodatabase.esriDatasetType.esriDTFeatureClass, NomeLayer) Then
                         VerificaEsistenzaFeatureClass = True
@@ -1000,7 +1003,7 @@ Module PublicFunction
                                 Or File.Name = FileNameSineExt & ".shp.xml" Then File.Delete()
                         End If
                     Case "TIF"
-                        ScriviTestoGenerico("e:\temp\aaa.txt", File.Name.ToString, True)
+                        ScriviTestoGenerico(Path.Combine(Path.GetTempPath(), "aaa.txt"), File.Name.ToString, True)
                         If UCase(File.Name) = UCase(FileNameSineExt & ".tif") _
                                 Or UCase(File.Name) = UCase(FileNameSineExt & ".tiff") _
                                 Or UCase(File.Name) = UCase(FileNameSineExt & ".tfw") _
@@ -1010,12 +1013,12 @@ Module PublicFunction
                                 Or UCase(File.Name) = UCase(FileNameSineExt & ".tif.xml") _
                                 Or UCase(File.Name) = UCase(FileNameSineExt & ".vat.dbf") Then File.Delete()
                     Case "IMG"
-                        ScriviTestoGenerico("e:\temp\aaa.txt", File.Name.ToString, True)
+                        ScriviTestoGenerico(Path.Combine(Path.GetTempPath(), "aaa.txt"), File.Name.ToString, True)
                         If UCase(File.Name) = UCase(FileNameSineExt & ".img") _
                                 Or UCase(File.Name) = UCase(FileNameSineExt & ".rrd") _
                                 Or UCase(File.Name) = UCase(FileNameSineExt & ".img.aux.xml") Then File.Delete()
                     Case ""
-                        If File.Name.Substring(0, File.Name.LastIndexOf(".")) = FileNameSineExt Then File.Delete()
+                        If Path.GetFileNameWithoutExtension(File.Name) = FileNameSineExt Then File.Delete()
                 End Select
             Next
         Catch ex As Exception
@@ -1046,7 +1049,7 @@ Module PublicFunction
             plMsg = GP.Execute(del, Nothing)
             For i = 0 To GP.MessageCount - 1
             Next
-            If GP Is Nothing Then
+            If plMsg Is Nothing Then
                 MsgBox("Error Deleting GeoDB layer' - Process interrupted", MsgBoxStyle.Critical, "EFFIS")
             End If
             Exit Sub
@@ -1085,7 +1088,7 @@ Module PublicFunction
                 For i = 0 To gp.MessageCount - 1
                     If Not LstBox Is Nothing Then scrivilistbox(gp.GetMessage(i), LstBox, "MSG")
                 Next
-                If gp Is Nothing Then
+                If msg Is Nothing Then
                     MsgBox("Error during 'Compute Field Value' - Process interrupted", MsgBoxStyle.Critical, "EFFIS")
                     WriteLog(LogNB, "ERR", "Error during 'Compute Field Value' - Process interrupted")
                     If Not LstBox Is Nothing Then scrivilistbox("Error during 'Compute Field Value' - Process interrupted", LstBox, "ERR")
@@ -1371,7 +1374,7 @@ Module PublicFunction
             WriteLog("8", "ERR", ex.Message)
         Finally
             GetFielddMapping = FieldMapping
-            Conn.Close()
+            If Conn.State = ADODB.ObjectStateEnum.adStateOpen Then Conn.Close()
         End Try
     End Function
     ''' <summary>

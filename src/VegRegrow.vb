@@ -29,12 +29,12 @@ Module VegRegrow
             If (Not myProc.Length = 0) Then
                 myProc(0).Kill()
             End If
-            ' Looping continues only while the pass count is below the number of processes found
-            ' in the latest lookup; if none remain, it stops after this pass.
+            ' One process is killed per pass; looping continues while the latest lookup found
+            ' more than that one.
             i += 1
             System.Threading.Thread.Sleep(300) 'Wait for process to stop
 
-        Loop While i < myProc.Length
+        Loop While myProc.Length > 1
 
     End Sub
 End Module

@@ -22,12 +22,23 @@ Namespace ADODB
         adSchemaTables = 20
     End Enum
 
+    Public Enum ObjectStateEnum
+        adStateClosed = 0
+        adStateOpen = 1
+    End Enum
+
     Public Class Connection
         Public Property ConnectionString As String
         Public Property ConnectionTimeout As Integer
         Public Property CursorLocation As CursorLocationEnum
         Public Property Mode As ConnectModeEnum
         Friend Db As SqliteConnection
+
+        Public ReadOnly Property State As ObjectStateEnum
+            Get
+                Return If(Db IsNot Nothing AndAlso Db.State = ConnectionState.Open, ObjectStateEnum.adStateOpen, ObjectStateEnum.adStateClosed)
+            End Get
+        End Property
 
         Public Sub Open()
             For Each Part As String In ConnectionString.Split(";"c)

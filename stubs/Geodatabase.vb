@@ -94,8 +94,8 @@ Namespace ESRI.ArcGIS.Geodatabase
             Return New Workspace With {.Path = FileName}
         End Function
 
-        Public Function Open(ByVal ConnectionProperties As PropertySet, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory2.Open
-            Throw New NotSupportedException("The stand-in opens a workspace only from its file or folder")
+        Public Overridable Function Open(ByVal ConnectionProperties As PropertySet, ByVal hWnd As Integer) As IWorkspace Implements IWorkspaceFactory2.Open
+            Throw New NotSupportedException("The stand-in opens only an SDE workspace from connection properties")
         End Function
     End Class
 
@@ -337,6 +337,16 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
 
     Public Class FileGDBWorkspaceFactory
         Inherits Geodatabase.WorkspaceFactory
+    End Class
+
+    ' The server named by SERVER is the SQLite file of its connection file, "Database
+    ' Connections\Connection to <SERVER>.sde" from the current folder, as for OleDb.
+    Public Class SdeWorkspaceFactory
+        Inherits Geodatabase.WorkspaceFactory
+
+        Public Overrides Function Open(ByVal ConnectionProperties As esriSystem.PropertySet, ByVal hWnd As Integer) As Geodatabase.IWorkspace
+            Return OpenFromFile("Database Connections\Connection to " & ConnectionProperties.Properties("SERVER") & ".sde", hWnd)
+        End Function
     End Class
 End Namespace
 

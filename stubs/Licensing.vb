@@ -59,9 +59,12 @@ Namespace ESRI.ArcGIS.esriSystem
         End Function
     End Class
 
-    ' The stand-in opens no workspace from connection properties, so none are kept.
+    ' Connection properties; the stand-in's SDE workspace reads SERVER.
     Public Class PropertySet
+        Friend ReadOnly Properties As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+
         Public Sub SetProperty(ByVal Name As String, ByVal Value As Object)
+            Properties(Name) = Value
         End Sub
     End Class
 End Namespace

@@ -13,8 +13,9 @@ Friend Module SqliteFiles
     End Function
 
     ' Access SQL as SQLite reads it: a reserved word after a table name, as in
-    ' Export_Field_Mapping.Order, is quoted.
+    ' Export_Field_Mapping.Order, is quoted, and "DELETE T.* FROM T" loses its "T.*".
     Function AccessSql(ByVal Sql As String) As String
+        Sql = Regex.Replace(Sql, "^DELETE\s+\w+\.\*\s+FROM\b", "DELETE FROM", RegexOptions.IgnoreCase)
         Return Regex.Replace(Sql, "(?<=\w)\.(Order)\b", ".[$1]", RegexOptions.IgnoreCase)
     End Function
 
