@@ -339,13 +339,12 @@ Namespace ESRI.ArcGIS.DataSourcesGDB
         Inherits Geodatabase.WorkspaceFactory
     End Class
 
-    ' The server named by SERVER is the SQLite file of its connection file, "Database
-    ' Connections\Connection to <SERVER>.sde" from the current folder, as for OleDb.
+    ' The server named by SERVER is the SQLite file of its connection file (SdeConnectionFile).
     Public Class SdeWorkspaceFactory
         Inherits Geodatabase.WorkspaceFactory
 
         Public Overrides Function Open(ByVal ConnectionProperties As esriSystem.PropertySet, ByVal hWnd As Integer) As Geodatabase.IWorkspace
-            Return OpenFromFile("Database Connections\Connection to " & ConnectionProperties.Properties("SERVER") & ".sde", hWnd)
+            Return OpenFromFile(SdeConnectionFile(ConnectionProperties.Properties("SERVER")), hWnd)
         End Function
     End Class
 End Namespace

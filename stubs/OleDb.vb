@@ -18,7 +18,7 @@ Namespace System.Data.OleDb
         End Sub
 
         Public Sub Open()
-            Dim File As String = "Database Connections\Connection to " & Settings("Data Source") & ".sde"
+            Dim File As String = SdeConnectionFile(Settings("Data Source"))
             Db = OpenDb(File)
             Run(Db, "ATTACH DATABASE @p0 AS """ & Settings("User Id") & """", File.Replace("\", "/"))
         End Sub

@@ -12,6 +12,12 @@ Friend Module SqliteFiles
         Return Db
     End Function
 
+    ' A database server (an SDE server or the Oracle fire database) is the SQLite file of its
+    ' connection file, "Database Connections\Connection to <Server>.sde" from the current folder.
+    Function SdeConnectionFile(ByVal Server As String) As String
+        Return "Database Connections\Connection to " & Server & ".sde"
+    End Function
+
     ' Access SQL as SQLite reads it: a reserved word after a table name, as in
     ' Export_Field_Mapping.Order, is quoted, and "DELETE T.* FROM T" loses its "T.*".
     Function AccessSql(ByVal Sql As String) As String
