@@ -438,7 +438,7 @@ Module PublicFunction
     ''' </summary>
     Function EraseObjects(ByVal in_features As String, ByVal erase_features As String, ByVal out_feature_class As String, ByVal LogNb As String) As Boolean
 
-        Dim plPolyPrj As Object
+        Dim results As Object
         Dim i As Integer
 
 
@@ -458,8 +458,8 @@ Module PublicFunction
             [erase].erase_features = erase_features
             [erase].out_feature_class = out_feature_class
 
-            plPolyPrj = GP.Execute([erase], Nothing)
-            If plPolyPrj Is Nothing Then
+            results = GP.Execute([erase], Nothing)
+            If results Is Nothing Then
                 EraseObjects = False
                 For i = 0 To GP.MessageCount - 1
                     WriteLog(LogNb, "ERR", GP.GetMessage(i))
@@ -480,7 +480,7 @@ Module PublicFunction
     ''' </summary>
     Function MergeObjects(ByVal in_features As String, ByVal out_feature_class As String, ByVal LogNb As String) As Boolean
 
-        Dim plPolyPrj As Object
+        Dim results As Object
         Dim i As Integer
 
 
@@ -499,8 +499,8 @@ Module PublicFunction
             merge.inputs = in_features
             merge.output = out_feature_class
 
-            plPolyPrj = GP.Execute(merge, Nothing)
-            If plPolyPrj Is Nothing Then
+            results = GP.Execute(merge, Nothing)
+            If results Is Nothing Then
                 MergeObjects = False
                 For i = 0 To GP.MessageCount - 1
                     WriteLog(LogNb, "ERR", GP.GetMessage(i))
@@ -522,7 +522,7 @@ Module PublicFunction
     ''' </summary>
     Function AppendObjects(ByVal in_features As String, ByVal Target As String, ByVal Type As String, ByVal LogNb As String) As Boolean
 
-        Dim plPolyPrj As Object
+        Dim results As Object
         Dim i As Integer
 
 
@@ -542,8 +542,8 @@ Module PublicFunction
             append.target = Target
             append.schema_type = Type
 
-            plPolyPrj = GP.Execute(append, Nothing)
-            If plPolyPrj Is Nothing Then
+            results = GP.Execute(append, Nothing)
+            If results Is Nothing Then
                 AppendObjects = False
                 For i = 0 To GP.MessageCount - 1
                     WriteLog(LogNb, "ERR", GP.GetMessage(i))
@@ -1036,7 +1036,6 @@ Module PublicFunction
     ''' only show a message box and are not logged.
     ''' </summary>
     Public Sub CancellaMDBlayer(ByVal cartella As String, ByVal DBname As String, ByVal LayerName As String)
-        Dim removecoscoMDB As Object
         Dim plMsg As System.Object
         Dim GP As Geoprocessor
         Dim i As Integer
