@@ -666,7 +666,7 @@ Module PublicFunction
 
             ' Source feature class read through a named database connection; the export takes
             ' every row, with no where clause.
-            InpTable = "Database Connections\Connection to firedb.example.sde\" & UCase("rdaprd") & ".rob_BurntAreas_History"
+            InpTable = "Database Connections\Connection to firedb.example.sde\RDAPRD.rob_BurntAreas_History"
 
             DestDB = PathEnvSet & "\" & Temp_Join_MDBburntAreaCorine
             'Create the temp MDBlayer
@@ -675,7 +675,7 @@ Module PublicFunction
                                  , Temp_BurntAreas_History _
                                  , DestDB _
                                  , "" _
-                                 , CByte("31") _
+                                 , 31 _
                                  , Nothing _
                                  ) Then
                 MsgBox("error exporting feature", MsgBoxStyle.Critical, "EFFIS")
@@ -686,7 +686,7 @@ Module PublicFunction
 
             ' The statistics table goes the same way, as a plain table, into the same Access
             ' database.
-            in_table2 = "Database Connections\Connection to firedb.example.sde\" & UCase("rdaprd") & ".rob_Stats_CORINE_NAT2K_History"
+            in_table2 = "Database Connections\Connection to firedb.example.sde\RDAPRD.rob_Stats_CORINE_NAT2K_History"
             'Create the temp MDBTable
             If Not ExecTable2Table("ARCMAP" _
                                    , in_table2 _
@@ -850,7 +850,7 @@ Module PublicFunction
                                      , ShapeFileNameOut _
                                      , FolderOut _
                                      , "" _
-                                     , CByte("31") _
+                                     , 31 _
                                      , Nothing _
                                      ) Then
                     MsgBox("error exporting feature", MsgBoxStyle.Critical, "EFFIS")
@@ -873,7 +873,7 @@ Module PublicFunction
                                             , Campo _
                                             , esriFieldType.esriFieldTypeInteger _
                                             , 0 _
-                                            , CByte("31") _
+                                            , 31 _
                                             , Nothing) Then
                 MsgBox("error adding field 'objectid'", MsgBoxStyle.Critical, "EFFIS")
                 CreaShpVegRegrow = False
@@ -884,7 +884,7 @@ Module PublicFunction
             If Not ComputeFieldValue(FolderOut & "\" & ShapeFileNameOut _
                                      , Campo _
                                      , "[ID]" _
-                                     , CByte("31") _
+                                     , 31 _
                                      , Nothing _
                                      ) Then
                 MsgBox("error calculating field 'objectid'", MsgBoxStyle.Critical, "EFFIS")
@@ -1080,7 +1080,7 @@ Module PublicFunction
                 ' Keeps the tool from adding its output to a map.
                 gp.AddOutputsToMap = False
                 cf = New DataManagementTools.CalculateField()
-                cf.in_table = (InpTable)
+                cf.in_table = InpTable
                 cf.field = AttributName
                 cf.expression = Espressione
                 msg = gp.Execute(cf, Nothing)
@@ -1198,8 +1198,8 @@ Module PublicFunction
             ExportFeature = True
             Dim i As Integer
             Dim FeatureClassToFeatureClass As New ConversionTools.FeatureClassToFeatureClass
-            FeatureClassToFeatureClass.in_features = (In_Feature)
-            If FieldsMapping <> "" Then FeatureClassToFeatureClass.field_mapping = (FieldsMapping)
+            FeatureClassToFeatureClass.in_features = In_Feature
+            If FieldsMapping <> "" Then FeatureClassToFeatureClass.field_mapping = FieldsMapping
             If WhereClause <> "" Then FeatureClassToFeatureClass.where_clause = WhereClause
             FeatureClassToFeatureClass.out_name = Out_Name
             FeatureClassToFeatureClass.out_path = Out_Path
