@@ -992,8 +992,8 @@ Module PublicFunction
     ''' </summary>
     Public Sub CancellaLayer(ByVal cartella As String, ByVal FileNameSineExt As String, ByVal TipoLayer As String)
         Try
-            Dim Dir As New System.IO.DirectoryInfo(cartella) ' creo nuovo "DirectoryInfo" nella variableile com nome cartella
-            Dim File As System.IO.FileInfo 'creo una variableile chiamata "file" di tipo "FileInfo"  
+            Dim Dir As New System.IO.DirectoryInfo(cartella) ' creo nuovo "DirectoryInfo" nella variabile con nome cartella
+            Dim File As System.IO.FileInfo 'creo una variabile chiamata "file" di tipo "FileInfo"  
             For Each File In Dir.GetFiles
                 Select Case TipoLayer
                     Case "SHP"
