@@ -18,11 +18,9 @@ Imports System.Runtime.InteropServices.Marshal
 Module VegRegrow
 
     Public Sub CreaSHPvegetationRegrowing()
-        Dim i As Byte
         Dim VegRegroW As New FrmVegReg
         ' ShowDialog blocks, so the cleanup below runs only after the window closes.
         VegRegroW.ShowDialog()
-        i = 0
         Dim myProc() As System.Diagnostics.Process
         Do
             myProc = System.Diagnostics.Process.GetProcessesByName("ExpShapeFileVegRegr")
@@ -31,7 +29,6 @@ Module VegRegrow
             End If
             ' One process is killed per pass; looping continues while the latest lookup found
             ' more than that one.
-            i += 1
             System.Threading.Thread.Sleep(300) 'Wait for process to stop
 
         Loop While myProc.Length > 1
